@@ -27,6 +27,7 @@ Public Class ProgramFixture
     Private Shared service As Process
 
     Public Sub New()
+        Assert.EndsWith("OnlineUpdate.Tests/home", Home)
         For Each folder As String In {Path.Combine(Home, ".mono"), Environment.GetEnvironmentVariable("MONO_REGISTRY_PATH"), EventLogFolder, Work}
             If Directory.Exists(folder) Then Directory.Delete(folder, True)
         Next

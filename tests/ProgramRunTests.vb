@@ -1,0 +1,109 @@
+Imports System.IO
+Imports System.Net
+
+''' <summary>
+''' The built program run as a user runs it, with no argument: one child process a case, since
+''' modMain's mutex lives as long as its process, with a home, machine registry and event log of its
+''' own that the client installation stand-in fills. None of these runs opens a window.
+''' </summary>
+<Collection("Program")>
+Public Class ProgramRunTests
+    Private ReadOnly folder As String = Path.Combine(ProgramFixture.Work, "run-" & Guid.NewGuid().ToString("N"))
+
+    Public Sub New()
+        ProgramFixture.Install()
+    End Sub
+
+    Private Sub RunMono(ByVal program As String, ByVal arguments As String)
+        Dim info As New ProcessStartInfo("mono", """" & program & """ " & arguments) With {.UseShellExecute = False}
+        info.EnvironmentVariables("HOME") = folder
+        info.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(folder, "machine")
+        info.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & Path.Combine(folder, "eventlog")
+        Using child As Process = Process.Start(info)
+            If Not child.WaitForExit(60000) Then
+                child.Kill()
+                Assert.True(False, program & " did not end")
+            End If
+        End Using
+    End Sub
+
+    ''' <summary>Installs the client with these Name=Value changes, runs the program and returns its trace.</summary>
+    Private Function PolicyRun(ByVal values As String, Optional ByVal program As String = "src/bin/Debug/net48/OnlineUpdate.exe") As String
+        RunMono(Path.Combine(ProgramFixture.Repo, "stubs/ClientInstall/bin/Debug/net48/ClientInstall.exe"), values)
+        RunMono(Path.Combine(ProgramFixture.Repo, program), "")
+        Return File.ReadAllText(Path.Combine(folder, "aocUpdate.log"))
+    End Function
+
+    Private Function Setting(ByVal name As String) As String
+        Return XElement.Load(Path.Combine(folder, ".mono/registry/CurrentUser/software/lormevan/4902/aocphone/settings/values.xml")).
+            Elements("value").Where(Function(value) value.@name = name).Select(Function(value) value.Value).FirstOrDefault()
+    End Function
+
+    Private Shared Function DaysAgo(ByVal days As Integer) As String
+        Return Now.AddDays(-days).ToFileTime().ToString()
+    End Function
+
+    <Theory>
+    <InlineData("CSGlobOnlineUpdateEnabled=", "Online Update is disabled")>
+    <InlineData("CSUse=0", "Exit Aplication : CSUse = false")>
+    <InlineData("CSGlogOnlineUpdateKey=-1", "Update, Never mode is activated")>
+    <InlineData("CSGlogOnlineUpdateKey=0", "Update, Manual mode is activated")>
+    <InlineData("OnlineUpdateLastUpdate=today", "Update, No time to check")>
+    Public Sub PolicyRun_ChecksNothing(ByVal values As String, ByVal traced As String)
+        Dim trace As String = PolicyRun(values.Replace("today", DaysAgo(0)))
+        Assert.Contains(traced, trace)
+        Assert.DoesNotContain("C -> S : Check Update", trace)
+    End Sub
+
+    <Fact>
+    Public Sub PolicyRun_DueCheckFindsTheClientUpToDateAndSavesTheDate()
+        Dim lastCheck As String = DaysAgo(8)
+        Dim trace As String = PolicyRun("Version=5.3 Build=200 OnlineUpdateLastUpdate=" & lastCheck)
+        Assert.Contains("S -> C : Check Update", trace)
+        Assert.True(CLng(Setting("OnlineUpdateLastUpdate")) > CLng(lastCheck))
+        Assert.Equal(Now.ToString("dd/MM/yyyy"), Setting("OnlineUpdateLastUpdateDisplay"))
+        Assert.Equal("1", Setting("CSOnlineUpdateUpdated"))
+        Assert.True(ProgramFixture.EventLogHolds(Path.Combine(folder, "eventlog"), "Your application is up-to-date"))
+    End Sub
+
+    <Fact>
+    Public Sub PolicyRun_AdministratorsRequirementChecksEvenInManualModeAndKeepsTheDate()
+        Dim lastCheck As String = DaysAgo(1)
+        Dim trace As String = PolicyRun("Version=5.3 Build=200 CSGlogOnlineUpdateKey=0 CSUserOnlineUpdateToBeUpdated=1 OnlineUpdateLastUpdate=" & lastCheck)
+        Assert.Contains("Update, check for updates by admin", trace)
+        Assert.Equal("1", Setting("CSOnlineUpdateUpdated"))
+        Assert.Equal(lastCheck, Setting("OnlineUpdateLastUpdate"))
+    End Sub
+
+    <Fact>
+    Public Sub PolicyRun_ServiceUrlOtherThanHttpsGivesWayToTheConfiguredOne()
+        Dim trace As String = PolicyRun("Version=5.3 Build=200 CSOnlineUpdateURL=http://elsewhere.example/UpdateServices.asmx")
+        Assert.Contains("InitWebService URL : http://localhost:18080/UpdateServices.asmx", trace)
+        Assert.Equal("1", Setting("CSOnlineUpdateUpdated"))
+    End Sub
+
+    <Fact>
+    Public Sub Proxy_RememberedCredentialsAnswerTheProxysChallenge()
+        ' Loopback addresses never go through a proxy, so this copy of the program reaches the
+        ' service by the machine's name, through tinyproxy with basic authentication.
+        Dim program As String = Path.Combine(folder, "program", "OnlineUpdate.exe")
+        Directory.CreateDirectory(Path.GetDirectoryName(program))
+        Dim built As String = Path.Combine(ProgramFixture.Repo, "src/bin/Debug/net48/OnlineUpdate.exe")
+        File.Copy(built, program)
+        File.WriteAllText(program & ".config", File.ReadAllText(built & ".config").Replace("localhost", Dns.GetHostName()))
+        Dim log As String = Path.Combine(folder, "tinyproxy.log")
+        File.WriteAllLines(Path.Combine(folder, "tinyproxy.conf"), {"Port 18888", "Listen 127.0.0.1", "Timeout 60", "BasicAuth user password", "LogLevel Info", "LogFile """ & log & """"})
+        Using proxy As Process = Process.Start(New ProcessStartInfo("tinyproxy", "-d -c " & Path.Combine(folder, "tinyproxy.conf")) With {.UseShellExecute = False})
+            Try
+                Assert.True(ProgramFixture.WaitFor(Function() File.Exists(log) AndAlso File.ReadAllText(log).Contains("listening on")))
+                Dim trace As String = PolicyRun("Version=5.3 Build=200 OnlineUpdateUseDefaultProxy=0 OnlineUpdateProxyIpAddr=127.0.0.1 OnlineUpdateProxyPort=18888 " &
+                                                "OnlineUpdateProxyRemind=1 OnlineUpdateProxyUser=user OnlineUpdateProxyMPD=password", program)
+                Assert.Contains("S -> C : Check Update - use saved authentication settings user", trace)
+                Assert.Equal("1", Setting("CSOnlineUpdateUpdated"))
+                Assert.Contains("POST http://" & Dns.GetHostName() & ":18080/UpdateServices.asmx", File.ReadAllText(log))
+            Finally
+                proxy.Kill()
+            End Try
+        End Using
+    End Sub
+End Class
