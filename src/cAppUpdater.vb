@@ -354,6 +354,7 @@ Public Class cAppUpdater
             Return APP_ERROR
         Catch ex As Exception
             cTrace.TraceError(ex, oCheckTaskRes.FileName, "[LAUNCH APP]")
+            Return APP_ERROR
         End Try
 
     End Function

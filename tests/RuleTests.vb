@@ -220,6 +220,16 @@ Public Class RuleTests
         End Using
         updater.oUpdateManager.Dispose()
     End Sub
+
+    <Fact>
+    Public Sub Install_InstallerThatCannotStartIsAnError()
+        ProgramFixture.Offer("5.3.200", "Setup.exe")
+        cReq.CheckMandatoryData()
+        Dim updater As New cAppUpdater()
+        updater.CheckForUpdates()
+        Assert.Equal(cAppUpdater.APP_ERROR, updater.launchUpdate())
+        updater.oUpdateManager.Dispose()
+    End Sub
 End Class
 
 ''' <summary>
