@@ -526,7 +526,7 @@ Public Class cAppUpdater
                         cTrace.TraceVerbose("Check Update : save proxy settings")
                         cUtile.SetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateProxyRemind", "1")
                         cUtile.SetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateProxyUser", pwdfrm.txtlogin.Text)
-                        cUtile.SetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateProxyMPD", pwdfrm.txtpwd.Text)
+                        cUtile.SetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateProxyMPD", Convert.ToBase64String(System.Security.Cryptography.ProtectedData.Protect(System.Text.Encoding.UTF8.GetBytes(pwdfrm.txtpwd.Text), Nothing, System.Security.Cryptography.DataProtectionScope.CurrentUser)))
                     End If
 
                     Return update_xml
@@ -555,6 +555,12 @@ Public Class cAppUpdater
                             cTrace.TraceVerbose("S -> C : Check Update - proxy authentification")
                             Dim lg As String = cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateProxyUser")
                             Dim mpd As String = cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateProxyMPD")
+                            Try
+                                ' The password is saved protected for this user; a value that does not unprotect counts as none.
+                                mpd = System.Text.Encoding.UTF8.GetString(System.Security.Cryptography.ProtectedData.Unprotect(Convert.FromBase64String(mpd), Nothing, System.Security.Cryptography.DataProtectionScope.CurrentUser))
+                            Catch
+                                mpd = ""
+                            End Try
                             Dim remind As String = cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateProxyRemind")
 
                             If ((lg = "") Or (mpd = "") Or (remind <> "1") Or (nbAttempts >= 2)) Then

@@ -151,7 +151,8 @@ End Class
 
 ''' <summary>
 ''' Answers each modal window that the program opens, from a Windows Forms timer on the test's
-''' thread: a message box with the given button, keeping its text, and the folder picker with OK.
+''' thread: a message box with the given button, keeping its text, the folder picker with OK, and
+''' frmpwd with user and password, remembered.
 ''' </summary>
 Public Class Dialogs
     Implements IDisposable
@@ -173,6 +174,12 @@ Public Class Dialogs
                 Messages.Add(CStr(window.GetType().GetField("msgbox_text", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(window)))
                 window.DialogResult = answer
             ElseIf window.GetType().Name = "DialogForm" Then
+                window.DialogResult = DialogResult.OK
+            ElseIf TypeOf window Is frmpwd Then
+                Dim credentials As frmpwd = CType(window, frmpwd)
+                credentials.txtlogin.Text = "user"
+                credentials.txtpwd.Text = "password"
+                credentials.ckrmind.Checked = True
                 window.DialogResult = DialogResult.OK
             Else
                 answered.Remove(window)

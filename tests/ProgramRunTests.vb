@@ -17,6 +17,8 @@ Public Class ProgramRunTests
     Private Sub RunMono(ByVal program As String, ByVal arguments As String)
         Dim info As New ProcessStartInfo("mono", """" & program & """ " & arguments) With {.UseShellExecute = False}
         info.EnvironmentVariables("HOME") = folder
+        ' The same user as the test host, for the keys that protect a remembered password.
+        info.EnvironmentVariables("XDG_CONFIG_HOME") = Path.Combine(ProgramFixture.Home, ".config")
         info.EnvironmentVariables("MONO_REGISTRY_PATH") = Path.Combine(folder, "machine")
         info.EnvironmentVariables("MONO_EVENTLOG_TYPE") = "local:" & Path.Combine(folder, "eventlog")
         Using child As Process = Process.Start(info)
@@ -83,7 +85,18 @@ Public Class ProgramRunTests
     End Sub
 
     <Fact>
-    Public Sub Proxy_RememberedCredentialsAnswerTheProxysChallenge()
+    Public Sub Proxy_CredentialsAskedAndRememberedAnswerTheProxysNextChallenge()
+        ' In the test host, a challenge from the test's own service opens frmpwd, whose credentials
+        ' are remembered; the password is not saved as it was typed.
+        cReq.CheckMandatoryData()
+        Dim updater As New cAppUpdater()
+        Using service As New OneAnswer("<Out><Result>ONLINE_UPDATE_ISUPTODATE</Result></Out>", 200, True), dialogs As New Dialogs()
+            Assert.Equal(cAppUpdater.APP_SUCCESS_OK, updater.CheckForUpdates())
+        End Using
+        updater.oUpdateManager.Dispose()
+        Dim saved As String = ProgramFixture.Setting("OnlineUpdateProxyMPD")
+        Assert.Equal({"1", "user"}, {ProgramFixture.Setting("OnlineUpdateProxyRemind"), ProgramFixture.Setting("OnlineUpdateProxyUser")})
+        Assert.NotEqual("password", saved)
         ' Loopback addresses never go through a proxy, so this copy of the program reaches the
         ' service by the machine's name, through tinyproxy with basic authentication.
         Dim program As String = Path.Combine(folder, "program", "OnlineUpdate.exe")
@@ -97,7 +110,7 @@ Public Class ProgramRunTests
             Try
                 Assert.True(ProgramFixture.WaitFor(Function() File.Exists(log) AndAlso File.ReadAllText(log).Contains("listening on")))
                 Dim trace As String = PolicyRun("Version=5.3 Build=200 OnlineUpdateUseDefaultProxy=0 OnlineUpdateProxyIpAddr=127.0.0.1 OnlineUpdateProxyPort=18888 " &
-                                                "OnlineUpdateProxyRemind=1 OnlineUpdateProxyUser=user OnlineUpdateProxyMPD=password", program)
+                                                "OnlineUpdateProxyRemind=1 OnlineUpdateProxyUser=user OnlineUpdateProxyMPD=" & saved, program)
                 Assert.Contains("S -> C : Check Update - use saved authentication settings user", trace)
                 Assert.Equal("1", Setting("CSOnlineUpdateUpdated"))
                 Assert.Contains("POST http://" & Dns.GetHostName() & ":18080/UpdateServices.asmx", File.ReadAllText(log))

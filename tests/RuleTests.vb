@@ -234,7 +234,7 @@ End Class
 
 ''' <summary>
 ''' A service of the test's own in place of the stand-in, answering every call with one result
-''' string, or with an HTTP status without a body.
+''' string, or with an HTTP status without a body; first, if asked, with a proxy's challenge (407).
 ''' </summary>
 Public Class OneAnswer
     Implements IDisposable
@@ -242,10 +242,12 @@ Public Class OneAnswer
     Private ReadOnly listener As New HttpListener()
     Private ReadOnly result As String
     Private ReadOnly status As Integer
+    Private challenge As Boolean
 
-    Public Sub New(ByVal result As String, ByVal status As Integer)
+    Public Sub New(ByVal result As String, ByVal status As Integer, Optional ByVal challenge As Boolean = False)
         Me.result = result
         Me.status = status
+        Me.challenge = challenge
         ProgramFixture.StopService()
         listener.Prefixes.Add("http://+:18080/")
         listener.Start()
@@ -254,6 +256,13 @@ Public Class OneAnswer
 
     Private Sub Answer(ByVal pending As IAsyncResult)
         Dim context As HttpListenerContext = listener.EndGetContext(pending)
+        If challenge Then
+            challenge = False
+            context.Response.StatusCode = 407
+            context.Response.Close()
+            listener.BeginGetContext(AddressOf Answer, Nothing)
+            Return
+        End If
         context.Response.StatusCode = status
         If status = 200 Then
             Dim soap As XNamespace = "http://schemas.xmlsoap.org/soap/envelope/"
