@@ -289,10 +289,9 @@ Public Class cConfig
     Private Shared Sub GetAssemblyConf()
 
         Try
-            ' If the timeout fails to convert, the catch skips the next line and the default
-            ' URL stays unset.
-            mvarWebServiceTimeOut = CLng(System.Configuration.ConfigurationSettings.AppSettings("WebServiceTimeOut"))
+            ' The default URL is read first, so a timeout that fails to convert leaves it set.
             mvarWebServiceDefaultURL = System.Configuration.ConfigurationSettings.AppSettings("WebServiceURL")
+            mvarWebServiceTimeOut = CLng(System.Configuration.ConfigurationSettings.AppSettings("WebServiceTimeOut"))
         Catch ex As Exception
             mvarWebServiceTimeOut = 0
         End Try
