@@ -105,6 +105,9 @@ Public Class cAppErr
 			Case WebExceptionStatus.ServerProtocolViolation
 				myErr = cCustomPIMphony.localizer.GetString("1025=Error during Communication with Server: {0}. The server response was not a valid HTTP response.", myExcep.Status)
 				cTrace.TraceError("NET_PROTOCOL : status WebExceptionStatus.ServerProtocolViolation")
+			Case Else
+				myErr = cCustomPIMphony.localizer.GetString("1021=Error during Communication with Server: {0}", myExcep.Status)
+				cTrace.TraceError("NET_PROTOCOL : status WebExceptionStatus." & myExcep.Status.ToString())
 
 		End Select
 		Return myErr
