@@ -157,6 +157,12 @@ Module modMain
                                 'sauvegarde de la date du checking
                                 cUtile.SetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_LASTUPDATE, currentDate.ToFileTime().ToString())
                                 cUtile.SetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_LASTUPDATEDISPLAY, currentDate.ToString("dd/MM/yyyy"))
+                            ElseIf bFirstStart Then
+                                ' A failed first check takes back the date set above, so the next
+                                ' run is a first start again.
+                                Dim oKey As Microsoft.Win32.RegistryKey = Microsoft.Win32.Registry.CurrentUser.OpenSubKey(CS_AOC_AOCPHONE_SETTINGS_KEY, True)
+                                oKey.DeleteValue(CONFIG_ONLINEUPDATE_LASTUPDATE, False)
+                                oKey.Close()
                             End If
                         End If
                     End If
