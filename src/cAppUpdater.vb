@@ -589,6 +589,8 @@ Public Class cAppUpdater
             Loop
         Catch e As Exception
             Throw
+        Finally
+            pwdfrm.Dispose()
         End Try
 
     End Function
