@@ -98,25 +98,67 @@ Public Class ProgramRunTests
         Assert.Equal({"1", "user"}, {ProgramFixture.Setting("OnlineUpdateProxyRemind"), ProgramFixture.Setting("OnlineUpdateProxyUser")})
         Assert.NotEqual("password", saved)
         ' Loopback addresses never go through a proxy, so this copy of the program reaches the
-        ' service by the machine's name, through tinyproxy with basic authentication.
+        ' service by the machine's name, through a proxy with basic authentication.
         Dim program As String = Path.Combine(folder, "program", "OnlineUpdate.exe")
         Directory.CreateDirectory(Path.GetDirectoryName(program))
         Dim built As String = Path.Combine(ProgramFixture.Repo, "src/bin/Debug/net48/OnlineUpdate.exe")
         File.Copy(built, program)
         File.WriteAllText(program & ".config", File.ReadAllText(built & ".config").Replace("localhost", Dns.GetHostName()))
-        Dim log As String = Path.Combine(folder, "tinyproxy.log")
-        File.WriteAllLines(Path.Combine(folder, "tinyproxy.conf"), {"Port 18888", "Listen 127.0.0.1", "Timeout 60", "BasicAuth user password", "LogLevel Info", "LogFile """ & log & """"})
-        Using proxy As Process = Process.Start(New ProcessStartInfo("tinyproxy", "-d -c " & Path.Combine(folder, "tinyproxy.conf")) With {.UseShellExecute = False})
-            Try
-                Assert.True(ProgramFixture.WaitFor(Function() File.Exists(log) AndAlso File.ReadAllText(log).Contains("listening on")))
-                Dim trace As String = PolicyRun("Version=5.3 Build=200 OnlineUpdateUseDefaultProxy=0 OnlineUpdateProxyIpAddr=127.0.0.1 OnlineUpdateProxyPort=18888 " &
-                                                "OnlineUpdateProxyRemind=1 OnlineUpdateProxyUser=user OnlineUpdateProxyMPD=" & saved, program)
-                Assert.Contains("S -> C : Check Update - use saved authentication settings user", trace)
-                Assert.Equal("1", Setting("CSOnlineUpdateUpdated"))
-                Assert.Contains("POST http://" & Dns.GetHostName() & ":18080/UpdateServices.asmx", File.ReadAllText(log))
-            Finally
-                proxy.Kill()
-            End Try
+        Using proxy As New BasicAuthProxy()
+            Dim trace As String = PolicyRun("Version=5.3 Build=200 OnlineUpdateUseDefaultProxy=0 OnlineUpdateProxyIpAddr=127.0.0.1 OnlineUpdateProxyPort=18888 " &
+                                            "OnlineUpdateProxyRemind=1 OnlineUpdateProxyUser=user OnlineUpdateProxyMPD=" & saved, program)
+            Assert.Contains("S -> C : Check Update - use saved authentication settings user", trace)
+            Assert.Equal("1", Setting("CSOnlineUpdateUpdated"))
+            Assert.Equal({"POST http://" & Dns.GetHostName() & ":18080/UpdateServices.asmx"}, proxy.Forwarded)
         End Using
+    End Sub
+End Class
+
+''' <summary>
+''' A proxy of the test's own on port 18888. It answers 407 to a request without the basic
+''' authentication of user and password, and forwards the others, keeping their method and target.
+''' Each request is read whole before the answer, so a challenge never cuts one short.
+''' </summary>
+Public Class BasicAuthProxy
+    Implements IDisposable
+
+    Public ReadOnly Forwarded As New List(Of String)
+    Private ReadOnly listener As New HttpListener()
+
+    Public Sub New()
+        listener.Prefixes.Add("http://+:18888/")
+        listener.Start()
+        listener.BeginGetContext(AddressOf Answer, Nothing)
+    End Sub
+
+    Private Sub Answer(ByVal pending As IAsyncResult)
+        Dim context As HttpListenerContext
+        Try
+            context = listener.EndGetContext(pending)
+        Catch closed As Exception
+            Return
+        End Try
+        listener.BeginGetContext(AddressOf Answer, Nothing)
+        Dim body() As Byte = New BinaryReader(context.Request.InputStream).ReadBytes(CInt(context.Request.ContentLength64))
+        If context.Request.Headers("Proxy-Authorization") <> "Basic " & Convert.ToBase64String(Text.Encoding.ASCII.GetBytes("user:password")) Then
+            context.Response.StatusCode = 407
+            context.Response.AddHeader("Proxy-Authenticate", "Basic realm=""proxy""")
+        Else
+            SyncLock Forwarded
+                Forwarded.Add(context.Request.HttpMethod & " " & context.Request.RawUrl)
+            End SyncLock
+            Using client As New WebClient With {.Proxy = Nothing}
+                client.Headers("Content-Type") = context.Request.ContentType
+                client.Headers("SOAPAction") = context.Request.Headers("SOAPAction")
+                Dim answer() As Byte = client.UploadData(context.Request.RawUrl, context.Request.HttpMethod, body)
+                context.Response.ContentType = client.ResponseHeaders("Content-Type")
+                context.Response.OutputStream.Write(answer, 0, answer.Length)
+            End Using
+        End If
+        context.Response.Close()
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        listener.Close()
     End Sub
 End Class
