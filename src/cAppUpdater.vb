@@ -160,7 +160,6 @@ Public Class cAppUpdater
         Dim sMsg As String
         Dim sTitle As String
         Dim sQuestion As String
-        Dim ex As Exception
 
         Try
             'get update directory 
@@ -254,18 +253,14 @@ Public Class cAppUpdater
             RaiseEvent EvtUpdateTitle(sMsg)
 
         Catch exs As System.Threading.ThreadAbortException
-            ex = exs
-            sMsg = cAppErr.GetErrMsg(ex)
-            exs = CType(ex, System.Threading.ThreadAbortException)
+            sMsg = cAppErr.GetErrMsg(exs)
             oEventlog.Write((sMsg + vbCrLf + vbCrLf + exs.Message), EventLogEntryType.Error)
             If ((Me.thDownloadTask.ThreadState And System.Threading.ThreadState.AbortRequested) = 0) Then
                 cAppErr.showErr(sMsg)
                 RaiseEvent EvtUpdateTitle(sMsg)
             End If
         Catch ios As System.IO.IOException
-            ex = ios
-            sMsg = cAppErr.GetErrMsg(ex)
-            ios = CType(ex, System.IO.IOException)
+            sMsg = cAppErr.GetErrMsg(ios)
             oEventlog.Write((sMsg + vbCrLf + vbCrLf + ios.Message), EventLogEntryType.Error)
             If ((Me.thDownloadTask.ThreadState And System.Threading.ThreadState.AbortRequested) = 0) Then
                 cAppErr.showErr(sMsg)
@@ -327,7 +322,7 @@ Public Class cAppUpdater
                     msg = cCustomPIMphony.localizer.GetString("1007=Install the package {0}", oCheckTaskRes.FileName)
                     oEventlog.Write(msg, EventLogEntryType.Information)
                     updatePath = CombineInUpdateDir(cConfig.UpdatesDirectory, oCheckTaskRes.FileName)
-                    updatePath = "" & Chr(34) & updatePath & Chr(34)
+                    updatePath = Chr(34) & updatePath & Chr(34)
                     System.Diagnostics.Process.Start("msiexec", ("/i " + updatePath))
                     Return APP_SUCCESS_OK
                 End If
@@ -345,7 +340,7 @@ Public Class cAppUpdater
                     msg = cCustomPIMphony.localizer.GetString("1007=Install the package {0}", oCheckTaskRes.FileName)
                     oEventlog.Write(msg, EventLogEntryType.Information)
                     updatePath = CombineInUpdateDir(cConfig.UpdatesDirectory, oCheckTaskRes.FileName)
-                    updatePath = "" & Chr(34) & updatePath & Chr(34)
+                    updatePath = Chr(34) & updatePath & Chr(34)
                     System.Diagnostics.Process.Start("msiexec", ("/p " + updatePath + " REINSTALL=ALL REINSTALLMODE=omus"))
                     Return APP_SUCCESS_OK
                 End If
@@ -535,8 +530,8 @@ Public Class cAppUpdater
 
                     cTrace.TraceVerbose("CheckForUpdateInternal() exception: " + e.ToString)
                     Dim rep As Net.HttpWebResponse
-                    If (CType(e, System.Net.WebException).Status = System.Net.WebExceptionStatus.ProtocolError) Then
-                        ex = CType(e, System.Net.WebException)
+                    If (e.Status = System.Net.WebExceptionStatus.ProtocolError) Then
+                        ex = e
                     ElseIf (Not (e.InnerException Is Nothing)) Then
                         If (Not (e.InnerException.GetType().ToString = "System.Net.WebException")) Then
                             ex = New Net.WebException(e.InnerException.Message)

@@ -45,7 +45,7 @@ Public Class cConfig
     ''' <summary>
     ''' Stays 0 when the configured timeout cannot be converted.
     ''' </summary>
-    Private Shared mvarWebServiceTimeOut As Long = CLng(0)
+    Private Shared mvarWebServiceTimeOut As Long = 0
 
 #End Region
 

@@ -51,10 +51,7 @@ Public Class cReq
             If (Not skey Is Nothing) AndAlso (skey.Length > 0) Then
                 Try
                     'Try with given key
-                    Dim g As Guid
-                    g = New Guid(skey)
-
-                    mvarGUID = g
+                    mvarGUID = New Guid(skey)
                     mustcreate = False
                 Catch ex As FormatException
                     ' A malformed stored value is logged and replaced rather than failing the

@@ -53,7 +53,6 @@ Public Class cTrace
     Private Shared Sub InternalInit()
         If Not mvarbIsInitialize Then
 
-            Dim bRecreated As Boolean = True
             System.Diagnostics.Trace.AutoFlush = True
             mvartraceSwich = New Diagnostics.TraceSwitch(mvarSwitchname, "")
             mvarbIsInitialize = True

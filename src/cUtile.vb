@@ -15,19 +15,19 @@ Public Class cUtile
     'de la base de registre vers une variable
     Public Shared Function GetlongValue(ByVal strKey As String, ByVal strValue As String) As Long
         Dim regkey As RegistryKey = Nothing
-        Dim strValueRetour As Long = 0
+        Dim lValueRetour As Long = 0
         Try
 
             regkey = Registry.CurrentUser.OpenSubKey(strKey)
 
             If (regkey Is Nothing) Then
-                Return strValueRetour
+                Return lValueRetour
             End If
             ' A missing value gives 0. A value that cannot be converted to Long throws here
             ' and ends up as 0.
-            strValueRetour = CLng(regkey.GetValue(strValue, 0))
+            lValueRetour = CLng(regkey.GetValue(strValue, 0))
             regkey.Close()
-            Return CLng(Trim(CStr(strValueRetour)))
+            Return lValueRetour
         Catch e As Exception
             If Not (regkey Is Nothing) Then
                 regkey.Close()
@@ -97,7 +97,6 @@ Public Class cUtile
         ByVal strValueData As String _
     ) As Boolean
         Dim regkey As RegistryKey = Nothing
-        Dim strValueRetour As String = String.Empty
         Try
 
             ' CreateSubKey creates any missing part of the key path.

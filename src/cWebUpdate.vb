@@ -27,9 +27,6 @@ Public Class cWebUpdate
 	Public Function GetDownloadFileInfo(ByVal sSrc As String) As Long Implements IUpdate.GetDownloadFileInfo
 		Dim myReq As HttpWebRequest = Nothing
 		Dim myResp As HttpWebResponse = Nothing
-		Dim myStrm As Stream = Nothing
-		Dim tmp As Integer = 0
-		Dim localFileLen As Long = 0
 
 		Try
 			myReq = CType(WebRequest.Create(sSrc), HttpWebRequest)
