@@ -6,7 +6,7 @@ Public Interface IUpdate
     'Declaration of the event raised when download is completed
     Event EvtDownloadInCompleted()
 
-    'Declaration of the event raised when vraw is completed
+    'Declaration of the event raised when download starts
     Event EvtDownloadStart()
 
     'Declaration of the event raised when progess dowload is in progress

@@ -635,12 +635,12 @@ Public Class cAppUpdater
 
     Private Function IsFreeSpace(ByVal diskname As String, ByVal minSpace As Long) As Boolean
         Try
-            Dim mangoDisk As String = "win32_logicaldisk.deviceid="
+            Dim diskObjectPath As String = "win32_logicaldisk.deviceid="
             Dim root As String = System.IO.Path.GetPathRoot(diskname)
             Dim free As ULong
             Dim free_space As Long
-            Dim mngoHDD As New System.Management.ManagementObject(mangoDisk & ("""" + root.TrimEnd(System.IO.Path.DirectorySeparatorChar) + """"))
-            free = DirectCast(mngoHDD.Item("FreeSpace"), ULong)
+            Dim logicalDisk As New System.Management.ManagementObject(diskObjectPath & ("""" + root.TrimEnd(System.IO.Path.DirectorySeparatorChar) + """"))
+            free = DirectCast(logicalDisk.Item("FreeSpace"), ULong)
             free_space = Convert.ToInt64(free)
             If (free_space >= minSpace) Then
                 Return True

@@ -27,7 +27,7 @@ Public Class cConfig
     ''' The URL and the policy choice are computed once and cached. Registry changes made later
     ''' are not seen by this process.
     ''' </summary>
-    Private Shared mvarWebInilialized As Boolean
+    Private Shared mvarWebInitialized As Boolean
     Private Shared mvarbIsUseCustomizedPolicy As Boolean
     Private Shared mvarbIsConfigured As Boolean
     Private Shared mvarWebServiceDefaultURL As String
@@ -262,7 +262,7 @@ Public Class cConfig
     Private Shared Function WebInit() As Integer
         Dim uri As Uri
 
-        If mvarWebInilialized = False Then
+        If mvarWebInitialized = False Then
             Call GetAssemblyConf()
             mvarURL = cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "CSOnlineUpdateURL")
             mvarURL = mvarURL.ToLower()
@@ -281,7 +281,7 @@ Public Class cConfig
                     mvarURL = mvarWebServiceDefaultURL
                 End If
             End If
-            mvarWebInilialized = True
+            mvarWebInitialized = True
         End If
 
     End Function

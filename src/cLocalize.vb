@@ -15,15 +15,15 @@ Public Class cLocalize
     ''' </summary>
     Public Sub New(ByVal sAssemblyName As String, ByVal theCulture As String, ByVal sBaseName As String)
         If rm Is Nothing Then
-            Dim bisAss As Boolean = False
+            Dim bUseExecutingAssembly As Boolean = False
             ci = New CultureInfo(theCulture)
             Try
 
                 myAssembly = [Assembly].Load(sAssemblyName & ",culture=" & theCulture)
             Catch ev As Exception
-                bisAss = True
+                bUseExecutingAssembly = True
             End Try
-            If bisAss Then
+            If bUseExecutingAssembly Then
                 rm = New ResourceManager(sBaseName, [Assembly].GetExecutingAssembly())
             Else
                 rm = New ResourceManager(sBaseName, myAssembly)

@@ -32,7 +32,7 @@ Public Class cReq
     ''' unparsable, a new GUID is written back, which keeps the id stable across runs.
     ''' </summary>
     Private Shared Function GetGUID() As String
-        Dim mvarGUID As Guid
+        Dim oGUID As Guid
         Dim mustcreate As Boolean = True
         Dim GUID As String
 
@@ -51,17 +51,17 @@ Public Class cReq
             If (Not skey Is Nothing) AndAlso (skey.Length > 0) Then
                 Try
                     'Try with given key
-                    mvarGUID = New Guid(skey)
+                    oGUID = New Guid(skey)
                     mustcreate = False
                 Catch ex As FormatException
                     ' A malformed stored value is logged and replaced rather than failing the
                     ' update.
                     cTrace.TraceError(cAppUpdaterException.DATA_MANDATORY_WRONG_FORMAT_STRING & _
                                 "Guid FormatException " & skey)
-                    mvarGUID = System.Guid.NewGuid
-                    regKey.SetValue(mvarCustom.AppGUIDValue, mvarGUID.ToString)
+                    oGUID = System.Guid.NewGuid
+                    regKey.SetValue(mvarCustom.AppGUIDValue, oGUID.ToString)
                     regKey.Close()
-                    GUID = mvarGUID.ToString
+                    GUID = oGUID.ToString
                     Return GUID
 
                 End Try
@@ -70,11 +70,11 @@ Public Class cReq
 
             End If
             If mustcreate Then
-                mvarGUID = System.Guid.NewGuid
-                regKey.SetValue(mvarCustom.AppGUIDValue, mvarGUID.ToString)
+                oGUID = System.Guid.NewGuid
+                regKey.SetValue(mvarCustom.AppGUIDValue, oGUID.ToString)
             End If
             regKey.Close()
-            GUID = mvarGUID.ToString
+            GUID = oGUID.ToString
 
         Catch ex As Exception
             ' A bare Throw keeps the original stack trace.

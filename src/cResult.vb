@@ -31,7 +31,7 @@ Public Class cResult
     ''' </summary>
     Private Shared RES_RESULT As String = "Result"
     Private Shared RES_VERSION As String = "Version"
-    Private Shared RES_UDPATEPATH As String = "UpdatePath"
+    Private Shared RES_UPDATEPATH As String = "UpdatePath"
     Private Shared RES_INFOPATH As String = "InfoPath"
     Private Shared RES_MD5KEY As String = "MD5Key"
     Private Shared RES_FILENAME As String = "FileName"
@@ -101,7 +101,7 @@ Public Class cResult
 
     Public ReadOnly Property UpdatePath() As String
         Get
-            Return Me.GetSResult(RES_UDPATEPATH)
+            Return Me.GetSResult(RES_UPDATEPATH)
 
         End Get
     End Property

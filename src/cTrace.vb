@@ -9,7 +9,7 @@ Imports System.IO
 ''' </summary>
 Public Class cTrace
 
-    Shared mvartraceSwich As TraceSwitch
+    Shared mvartraceSwitch As TraceSwitch
     Shared mvarbIsInitialize As Boolean
     Shared mvarbIsTerminate As Boolean
     Shared mvarFileWriter As FileStream
@@ -28,9 +28,9 @@ Public Class cTrace
     ''' </summary>
     Private Shared Sub IniTraceFile()
         Dim bRecreated As Boolean = True
-        Dim BASE_DIR As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), mvarFilename)
-        If File.Exists(BASE_DIR) Then
-            Dim fi As New FileInfo(BASE_DIR)
+        Dim traceFilePath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.Personal), mvarFilename)
+        If File.Exists(traceFilePath) Then
+            Dim fi As New FileInfo(traceFilePath)
             If fi.Length > MAXTRACESIZE Then
                 fi.Delete()
             Else
@@ -38,9 +38,9 @@ Public Class cTrace
             End If
         End If
         If bRecreated Then
-            mvarFileWriter = New FileStream(BASE_DIR, FileMode.OpenOrCreate)
+            mvarFileWriter = New FileStream(traceFilePath, FileMode.OpenOrCreate)
         Else
-            mvarFileWriter = New FileStream(BASE_DIR, FileMode.Append)
+            mvarFileWriter = New FileStream(traceFilePath, FileMode.Append)
         End If
         mvarTextListener = New System.Diagnostics.TextWriterTraceListener(mvarFileWriter)
         System.Diagnostics.Trace.Listeners.Add(mvarTextListener)
@@ -54,7 +54,7 @@ Public Class cTrace
         If Not mvarbIsInitialize Then
 
             System.Diagnostics.Trace.AutoFlush = True
-            mvartraceSwich = New Diagnostics.TraceSwitch(mvarSwitchname, "")
+            mvartraceSwitch = New Diagnostics.TraceSwitch(mvarSwitchname, "")
             mvarbIsInitialize = True
         End If
     End Sub
@@ -87,13 +87,13 @@ Public Class cTrace
             InternalInit()
             ' The file is opened only when the level allows this message, so with tracing off no
             ' file is created.
-            If mvartraceSwich.TraceError() Then
+            If mvartraceSwitch.TraceError() Then
                 TraceLogHeader()
             End If
             msg = sMsgExt & " Exception: " & Exception.GetType().ToString() & " - Data: " & sData
-            System.Diagnostics.Trace.WriteLineIf(mvartraceSwich.TraceError, "[" & Date.Now.ToString() & "] [ERROR] " & msg)
+            System.Diagnostics.Trace.WriteLineIf(mvartraceSwitch.TraceError, "[" & Date.Now.ToString() & "] [ERROR] " & msg)
             If (Not (Exception.StackTrace) Is Nothing) Then
-                Trace.WriteLineIf(mvartraceSwich.TraceError(), "[" & Date.Now.ToString() & "] [ERROR] " & "Stack" & Exception.StackTrace)
+                Trace.WriteLineIf(mvartraceSwitch.TraceError(), "[" & Date.Now.ToString() & "] [ERROR] " & "Stack" & Exception.StackTrace)
             End If
         Catch ex As Exception
             Console.WriteLine(ex)
@@ -104,10 +104,10 @@ Public Class cTrace
     Public Shared Sub TraceError(ByVal msg As String)
         Try
             InternalInit()
-            If mvartraceSwich.TraceError() Then
+            If mvartraceSwitch.TraceError() Then
                 TraceLogHeader()
             End If
-            System.Diagnostics.Trace.WriteLineIf(mvartraceSwich.TraceError, "[" & Date.Now.ToString() & "] [ERROR] " & msg)
+            System.Diagnostics.Trace.WriteLineIf(mvartraceSwitch.TraceError, "[" & Date.Now.ToString() & "] [ERROR] " & msg)
         Catch ex As Exception
             Console.WriteLine(ex)
             Return
@@ -118,10 +118,10 @@ Public Class cTrace
     Public Shared Sub TraceInfo(ByVal msg As String)
         Try
             InternalInit()
-            If mvartraceSwich.TraceInfo() Then
+            If mvartraceSwitch.TraceInfo() Then
                 TraceLogHeader()
             End If
-            System.Diagnostics.Trace.WriteLineIf(mvartraceSwich.TraceInfo, "[" & Date.Now.ToString() & "] " & msg)
+            System.Diagnostics.Trace.WriteLineIf(mvartraceSwitch.TraceInfo, "[" & Date.Now.ToString() & "] " & msg)
         Catch ex As Exception
             Console.WriteLine(ex)
             Return
@@ -132,10 +132,10 @@ Public Class cTrace
 
         Try
             InternalInit()
-            If mvartraceSwich.TraceWarning() Then
+            If mvartraceSwitch.TraceWarning() Then
                 TraceLogHeader()
             End If
-            System.Diagnostics.Trace.WriteLineIf(mvartraceSwich.TraceWarning, "[" & Date.Now.ToString() & "] [WARNING] " & msg)
+            System.Diagnostics.Trace.WriteLineIf(mvartraceSwitch.TraceWarning, "[" & Date.Now.ToString() & "] [WARNING] " & msg)
 
         Catch ex As Exception
             Console.WriteLine(ex)
@@ -148,10 +148,10 @@ Public Class cTrace
 
         Try
             InternalInit()
-            If mvartraceSwich.TraceVerbose() Then
+            If mvartraceSwitch.TraceVerbose() Then
                 TraceLogHeader()
             End If
-            System.Diagnostics.Trace.WriteLineIf(mvartraceSwich.TraceVerbose, "[" & Date.Now.ToString() & "] " & msg)
+            System.Diagnostics.Trace.WriteLineIf(mvartraceSwitch.TraceVerbose, "[" & Date.Now.ToString() & "] " & msg)
         Catch ex As Exception
             Console.WriteLine(ex)
             Return

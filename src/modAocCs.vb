@@ -99,7 +99,7 @@ Module modAocCs
     Public Const CS_DISABLE_CS As String = "0"
 
     Public Const ONLINEUPDATE_STATE_UPDATED As String = "CSOnlineUpdateUpdated"
-    Public Const REGISTERUSERFISRT As String = "RegisterUserFirst"
+    Public Const REGISTERUSERFIRST As String = "RegisterUserFirst"
 
     ''' <summary>
     ''' Holds DateTime.ToFileTime() as decimal text, which modMain reads back with CLng and

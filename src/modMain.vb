@@ -109,13 +109,13 @@ Module modMain
                             ' start.
                             If nCheckConfig > 0 Then
                                 TraceVerbose("Update, check scheduler")
-                                Dim sLaspUpdate As String = cUtile.GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_LASTUPDATE)
+                                Dim sLastUpdate As String = cUtile.GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_LASTUPDATE)
 
                                 Try
                                     ' If the stored text is not a valid file time, the error is
                                     ' traced and the run ends without checking, leaving the stored
                                     ' value as it is.
-                                    Dim lastDate As DateTime = System.DateTime.FromFileTime(CLng(sLaspUpdate))
+                                    Dim lastDate As DateTime = System.DateTime.FromFileTime(CLng(sLastUpdate))
                                     Dim schedulerDate As DateTime = lastDate.AddDays(nCheckConfig)
 
                                     ' The comparison is >=, so a check is due exactly when the
@@ -127,7 +127,7 @@ Module modMain
                                     End If
 
                                 Catch ex As Exception
-                                    TraceError(ex, sLaspUpdate, "SCHEDULER")
+                                    TraceError(ex, sLastUpdate, "SCHEDULER")
                                     Return
                                 End Try
                             End If

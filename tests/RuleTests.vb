@@ -14,7 +14,7 @@ Public Class RuleTests
     Private Shared Sub WithFreshConfig(ByVal action As Action)
         Dim fields() As FieldInfo = GetType(cConfig).GetFields(BindingFlags.NonPublic Or BindingFlags.Static).Where(Function(field) Not field.IsLiteral).ToArray()
         Dim saved() As Object = fields.Select(Function(field) field.GetValue(Nothing)).ToArray()
-        For Each name As String In {"mvarbIsConfigured", "mvarWebInilialized"}
+        For Each name As String In {"mvarbIsConfigured", "mvarWebInitialized"}
             GetType(cConfig).GetField(name, BindingFlags.NonPublic Or BindingFlags.Static).SetValue(Nothing, False)
         Next
         Try
