@@ -376,7 +376,7 @@ Public Class cAppUpdater
                 Dim info As String = String.Empty
                 Dim moredetail As String = String.Empty
                 Dim detail As String = String.Empty
-                cUtile.SetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateMoreInfo", oCheckTaskRes.InfoPath)
+                cUtile.SetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_MOREINFO_KEY, oCheckTaskRes.InfoPath)
                 filesize = oUpdate.GetDownloadFileInfo(oCheckTaskRes.UpdatePath)
                 If (filesize > 0) Then
                     mvarFileSize = filesize
@@ -406,12 +406,12 @@ Public Class cAppUpdater
                 RaiseEvent EvtAppNewerVersion(info, moredetail, detail)
                 RaiseEvent EvtUpdateTitle(title)
                 RaiseEvent EvtUpdateQuestion(question)
-                cUtile.SetValue("Software\Lormevan\4902\AOCPhone\Settings", "CSOnlineUpdateUpdated", "0")
+                cUtile.SetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, ONLINEUPDATE_STATE_UPDATED, "0")
 
                 Return APP_NEW_VERSION
 
             ElseIf (oCheckTaskRes.Result = cResult.UPDATE_ISUPTODATE) Then
-                cUtile.SetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateMoreInfo", oCheckTaskRes.InfoPath)
+                cUtile.SetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_MOREINFO_KEY, oCheckTaskRes.InfoPath)
 
                 '1004=Your application is up-to-date
                 sMsg = cCustomPIMphony.localizer.GetString("1004=Your application is up-to-date")
@@ -419,7 +419,7 @@ Public Class cAppUpdater
                 oEventlog.Write(sMsg, EventLogEntryType.Information)
                 RaiseEvent EvtAppIsUpToDateVersion(sMsg)
                 RaiseEvent EvtUpdateTitle(sMsg)
-                cUtile.SetValue("Software\Lormevan\4902\AOCPhone\Settings", "CSOnlineUpdateUpdated", "1")
+                cUtile.SetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, ONLINEUPDATE_STATE_UPDATED, "1")
 
             ElseIf (oCheckTaskRes.Result = cResult.UPDATE_ERROR) Then
                 If (CDbl(oCheckTaskRes.iError) = cResult.CU_BRANCH_DEFINITION_AMBIGUITY) Or _
@@ -432,7 +432,7 @@ Public Class cAppUpdater
                     oEventlog.Write(sMsg, EventLogEntryType.Information)
                     RaiseEvent EvtAppIsUpToDateVersion(sMsg)
                     RaiseEvent EvtUpdateTitle(sMsg)
-                    cUtile.SetValue("Software\Lormevan\4902\AOCPhone\Settings", "CSOnlineUpdateUpdated", "1")
+                    cUtile.SetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, ONLINEUPDATE_STATE_UPDATED, "1")
 
                 Else
                     cTrace.TraceError(cAppUpdaterException.APP_GENERAL_STRING & "oCheckTaskRes.iError: " & oCheckTaskRes.iError)
@@ -449,7 +449,7 @@ Public Class cAppUpdater
             Return APP_SUCCESS_OK
 
         Catch exw As System.Net.WebException
-            cUtile.SetValue("Software\Lormevan\4902\AOCPhone\Settings", "CSOnlineUpdateUpdated", "0")
+            cUtile.SetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, ONLINEUPDATE_STATE_UPDATED, "0")
             'get the error message from the WebException 
             sMsg = cAppErr.GetErrMsg(exw)
             oEventlog.Write(sMsg, EventLogEntryType.Error)
@@ -457,7 +457,7 @@ Public Class cAppUpdater
             Return APP_ERROR
 
         Catch exa As cAppUpdaterException
-            cUtile.SetValue("Software\Lormevan\4902\AOCPhone\Settings", "CSOnlineUpdateUpdated", "0")
+            cUtile.SetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, ONLINEUPDATE_STATE_UPDATED, "0")
             If (exa.errCode = cAppUpdaterException.APP_EXIT) Then
                 Return APP_EXIT
             Else
@@ -473,7 +473,7 @@ Public Class cAppUpdater
                 Return APP_ERROR
             End If
         Catch exg As Exception
-            cUtile.SetValue("Software\Lormevan\4902\AOCPhone\Settings", "CSOnlineUpdateUpdated", "0")
+            cUtile.SetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, ONLINEUPDATE_STATE_UPDATED, "0")
             'get the error message from the exception 
             sMsg = cAppErr.GetErrMsg(exg)
             oEventlog.Write(sMsg, EventLogEntryType.Error)
@@ -519,9 +519,9 @@ Public Class cAppUpdater
                     If (pwdfrm.ckrmind.Checked) Then
                         'save authorization parameters into Registry
                         cTrace.TraceVerbose("Check Update : save proxy settings")
-                        cUtile.SetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateProxyRemind", "1")
-                        cUtile.SetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateProxyUser", pwdfrm.txtlogin.Text)
-                        cUtile.SetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateProxyMPD", Convert.ToBase64String(System.Security.Cryptography.ProtectedData.Protect(System.Text.Encoding.UTF8.GetBytes(pwdfrm.txtpwd.Text), Nothing, System.Security.Cryptography.DataProtectionScope.CurrentUser)))
+                        cUtile.SetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_PROXY_REMIND_KEY, "1")
+                        cUtile.SetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_PROXY_USER_KEY, pwdfrm.txtlogin.Text)
+                        cUtile.SetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_PROXY_MDP_KEY, Convert.ToBase64String(System.Security.Cryptography.ProtectedData.Protect(System.Text.Encoding.UTF8.GetBytes(pwdfrm.txtpwd.Text), Nothing, System.Security.Cryptography.DataProtectionScope.CurrentUser)))
                     End If
 
                     Return update_xml
@@ -548,23 +548,23 @@ Public Class cAppUpdater
                         If (rep.StatusCode = Net.HttpStatusCode.ProxyAuthenticationRequired) Then
                             Dim dlgres As DialogResult
                             cTrace.TraceVerbose("S -> C : Check Update - proxy authentification")
-                            Dim lg As String = cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateProxyUser")
-                            Dim mpd As String = cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateProxyMPD")
+                            Dim lg As String = cUtile.GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_PROXY_USER_KEY)
+                            Dim mpd As String = cUtile.GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_PROXY_MDP_KEY)
                             Try
                                 ' The password is saved protected for this user; a value that does not unprotect counts as none.
                                 mpd = System.Text.Encoding.UTF8.GetString(System.Security.Cryptography.ProtectedData.Unprotect(Convert.FromBase64String(mpd), Nothing, System.Security.Cryptography.DataProtectionScope.CurrentUser))
                             Catch
                                 mpd = ""
                             End Try
-                            Dim remind As String = cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateProxyRemind")
+                            Dim remind As String = cUtile.GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_PROXY_REMIND_KEY)
 
                             If ((lg = "") Or (mpd = "") Or (remind <> "1") Or (nbAttempts >= 2)) Then
                                 dlgres = pwdfrm.ShowDialog(oUpdateManager) ' must be shown in the main windows
 
                                 If (dlgres = System.Windows.Forms.DialogResult.OK) Then
                                     cNet.myCredential = cConfig.GetCredential(pwdfrm.txtlogin.Text, pwdfrm.txtpwd.Text)
-                                    cUtile.SetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateProxyUser", "")
-                                    cUtile.SetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateProxyMPD", "")
+                                    cUtile.SetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_PROXY_USER_KEY, "")
+                                    cUtile.SetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_PROXY_MDP_KEY, "")
                                 ElseIf (dlgres = System.Windows.Forms.DialogResult.Cancel) Then
                                     Throw New cAppUpdaterException(cAppUpdaterException.APP_EXIT)
                                 End If

@@ -77,7 +77,7 @@ Public Class cConfig
     ''' Read fresh on every call, and only an exact "1" counts.
     ''' </summary>
     Public Shared Function IsUpdateRequiredByAdmin() As Boolean
-        If cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "CSUserOnlineUpdateToBeUpdated") = "1" Then
+        If cUtile.GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_CS_USER_ONLINEUPDATE_TOBEUPDATED_KEY) = "1" Then
             Return True
         Else
             Return False
@@ -103,7 +103,7 @@ Public Class cConfig
     Private Shared Function IsUseCustomizedPolicy() As Boolean
 
         If mvarbIsConfigured = False Then
-            If cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "CSUserState") = "1" Then
+            If cUtile.GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_CS_USER_STATE) = "1" Then
                 mvarbIsUseCustomizedPolicy = True
 
             Else
@@ -130,9 +130,9 @@ Public Class cConfig
             Dim value As String
             ' The value names differ between the user and the global branch.
             If IsUseCustomizedPolicy() Then
-                value = cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "CSUserOnlineUpdateAuto")
+                value = cUtile.GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_CS_USER_ONLINEUPDATE_AUTO_KEY)
             Else
-                value = cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "CSGlogOnlineUpdateAuto")
+                value = cUtile.GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_CS_GLOBAL_ONLINEUPDATE_AUTO)
             End If
 
             If value = "1" Then
@@ -146,7 +146,7 @@ Public Class cConfig
 
     Public Shared ReadOnly Property Enable() As Boolean
         Get
-            If cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "CSGlobOnlineUpdateEnabled") = "1" Then
+            If cUtile.GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_CS_GLOBAL_ONLINEUPDATE_ENABLED_KEY) = "1" Then
                 Return True
             End If
             Return False
@@ -159,9 +159,9 @@ Public Class cConfig
             Dim value As String
 
             If IsUseCustomizedPolicy() Then
-                value = cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "CSUserOnlineUpdateCheck")
+                value = cUtile.GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_CS_USER_ONLINEUPDATE_CHECK_KEY)
             Else
-                value = cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "CSGlogOnlineUpdateKey")
+                value = cUtile.GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_CS_GLOBAL_ONLINEUPDATE_CHECK)
 
             End If
             If value.Length > 0 Then
@@ -181,7 +181,7 @@ Public Class cConfig
             ' Reset on each read so that a registry change takes effect.
             mvarbUseDefaultProxy = True
 
-            If cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateUseDefaultProxy") = "0" Then
+            If cUtile.GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_USEDEFAULTPROXY_KEY) = "0" Then
                 mvarbUseDefaultProxy = False
             End If
             If (mvarbUseDefaultProxy = True) Then
@@ -189,8 +189,8 @@ Public Class cConfig
 
             End If
 
-            port = cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateProxyPort")
-            ipAddr = cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateProxyIpAddr")
+            port = cUtile.GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_PROXY_PORT_KEY)
+            ipAddr = cUtile.GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_PROXY_KEY)
 
             If ipAddr.Length <= 0 Then
                 ' An empty address clears the proxy address, but it is still installed
@@ -247,10 +247,10 @@ Public Class cConfig
     Public Shared Property UpdatesDirectory() As String
         Get
             'Load the update directory path in registry....
-            Return cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateUpdateDir")
+            Return cUtile.GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_UPDATEDIR_KEY)
         End Get
         Set(ByVal Value As String)
-            cUtile.SetValue("Software\Lormevan\4902\AOCPhone\Settings", "OnlineUpdateUpdateDir", Value)
+            cUtile.SetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_ONLINEUPDATE_UPDATEDIR_KEY, Value)
 
         End Set
     End Property
@@ -264,7 +264,7 @@ Public Class cConfig
 
         If mvarWebInitialized = False Then
             Call GetAssemblyConf()
-            mvarURL = cUtile.GetValue("Software\Lormevan\4902\AOCPhone\Settings", "CSOnlineUpdateURL")
+            mvarURL = cUtile.GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_CS_ONLINEUPDATE_URL_KEY)
             mvarURL = mvarURL.ToLower()
 
             If mvarURL.Length <= 0 Then

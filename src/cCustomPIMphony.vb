@@ -289,7 +289,7 @@ Public Class cCustomPIMphony
         mvarTab.Add(Info_AppPIM, AppPIM())
         ' GetValue returns "" for a missing key or value, so absent settings are stored as
         ' empty strings.
-        mvarTab.Add(Info_PBXRelease, GetValue("Software\Lormevan\4902\AOCPhone\Settings", "CSPBXRelease"))
+        mvarTab.Add(Info_PBXRelease, GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_CS_PBXRELEASE_KEY))
         mvarTab.Add(Info_CPUID, AppCPUID())
         mvarTab.Add(Info_SoftRel, AppSoftRel())
         mvarTab.Add(Info_AppProfile, AppProfile())
@@ -299,7 +299,7 @@ Public Class cCustomPIMphony
     End Sub
 
     Private Function AppSoftRel() As String
-        Dim mysoftrel As String = GetValue("Software\Lormevan\4902\AOCPhone\Settings", PIMSOFTREL)
+        Dim mysoftrel As String = GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, PIMSOFTREL)
         ' Values longer than 3 characters are discarded. Example: "2.1" is kept, "10.12"
         ' becomes "".
         If mysoftrel.Length > 3 Then
@@ -311,7 +311,7 @@ Public Class cCustomPIMphony
 
     Private Function AppCPUID() As String
         Dim myCPUID As String = ""
-        myCPUID = GetValue("Software\Lormevan\4902\AOCPhone\Settings", "CSCPUID")
+        myCPUID = GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_CS_CPUID_KEY)
 
         ' Values longer than 8 characters are discarded and reported as "".
         If myCPUID.Length > 8 Then
@@ -394,7 +394,7 @@ Public Class cCustomPIMphony
         theCulture = "en-US"
         Try
             Dim appCode As String
-            appCode = GetValue("Software\Lormevan\4902\AOCPhone\Settings", "lang")
+            appCode = GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, LANG_VALUE_KEY)
             Select Case appCode
                 Case "0"
                     theCulture = "en-GB"
@@ -464,7 +464,7 @@ Public Class cCustomPIMphony
     End Function
 
     Private Function AppEDN() As String
-        Return GetValue("Software\Lormevan\4902\AOCPhone\Settings", "CurrentEDN")
+        Return GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CURRENT_EDN_VALUE_KEY)
     End Function
 
     Private Function AppLang() As String
@@ -473,7 +473,7 @@ Public Class cCustomPIMphony
         Dim mylang As String = "gbr"
         Dim lang As String
         Try
-            lang = GetValue("Software\Lormevan\4902\AOCPhone\Settings", "lang")
+            lang = GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, LANG_VALUE_KEY)
             Select Case lang
                 Case "0"
                     mylang = "gbr"
@@ -544,7 +544,7 @@ Public Class cCustomPIMphony
     Public Shared Function bIsUseCS() As Boolean
         Try
             Dim myCsUse As String = ""
-            myCsUse = GetValue("Software\Lormevan\4902\AOCPhone\Settings", "CSUse")
+            myCsUse = GetValue(CS_AOC_AOCPHONE_SETTINGS_KEY, CONFIG_CS_USE_KEY)
             If myCsUse = "0" Then
                 Return False
             Else

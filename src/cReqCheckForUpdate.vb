@@ -25,34 +25,34 @@ Public Class cReqCheckForUpdate
 
             Dim strwriter As New StringWriter
             Dim xmlwriter As XmlTextWriter = New XmlTextWriter(strwriter)
-            xmlwriter.WriteStartElement("CheckForUpdate_In")
-            xmlwriter.WriteAttributeString("version", versionnumber)
+            xmlwriter.WriteStartElement(XMLELEMENT_CHECKFORUPDATE_VERSION)
+            xmlwriter.WriteAttributeString(VERSIONATTR, versionnumber)
 
-            xmlwriter.WriteElementString("GUID", mvarGUID)
-            xmlwriter.WriteElementString("HashGUID", mvarHashGUID)
+            xmlwriter.WriteElementString(XMLELEMENT_GUID, mvarGUID)
+            xmlwriter.WriteElementString(XMLELEMENT_HASHGUID, mvarHashGUID)
 
             ' Throws when CheckMandatoryData has not run; the Catch below then returns
             ' Nothing.
-            xmlwriter.WriteElementString("Version", mvarVersion.ToString)
+            xmlwriter.WriteElementString(XMLELEMENT_VERSION, mvarVersion.ToString)
 
-            xmlwriter.WriteElementString("Operator", mvarCustom.AppOperator)
-            xmlwriter.WriteElementString("Language", mvarCustom.GetInfo(cCustomPIMphony.Info_AppLanguage))
-            xmlwriter.WriteElementString("PlatformType", mvarCustom.GetInfo(cCustomPIMphony.Info_Platform))
-            xmlwriter.WriteElementString("OSVersion", mvarCustom.GetInfo(cCustomPIMphony.Info_OSVersion))
-            xmlwriter.WriteElementString("CPUID", mvarCustom.GetInfo(cCustomPIMphony.Info_CPUID))
+            xmlwriter.WriteElementString(XMLELEMENT_OPERATOR, mvarCustom.AppOperator)
+            xmlwriter.WriteElementString(XMLELEMENT_LANGUAGE, mvarCustom.GetInfo(cCustomPIMphony.Info_AppLanguage))
+            xmlwriter.WriteElementString(XMLELEMENT_PLATFORM, mvarCustom.GetInfo(cCustomPIMphony.Info_Platform))
+            xmlwriter.WriteElementString(XMLELEMENT_OSVERSION, mvarCustom.GetInfo(cCustomPIMphony.Info_OSVersion))
+            xmlwriter.WriteElementString(XMLELEMENT_CPUID, mvarCustom.GetInfo(cCustomPIMphony.Info_CPUID))
 
             ' Nested in the root element. The first WriteEndElement below closes Application
             ' and the second closes the root.
-            xmlwriter.WriteStartElement("Application")
-            xmlwriter.WriteAttributeString("Product", "PIMphony")
+            xmlwriter.WriteStartElement(XMLELEMENT_APP)
+            xmlwriter.WriteAttributeString(PRODUCTATTR, APPNAME)
 
 
-            xmlwriter.WriteElementString("AppLicense", mvarCustom.GetInfo(cCustomPIMphony.Info_SoftRel)) 'License
-            xmlwriter.WriteElementString("AppType", mvarCustom.GetInfo(cCustomPIMphony.Info_AppType)) ' Type
-            xmlwriter.WriteElementString("AppProfile", mvarCustom.GetInfo(cCustomPIMphony.Info_AppProfile)) 'Profile
-            xmlwriter.WriteElementString("AppPIM", mvarCustom.GetInfo(cCustomPIMphony.Info_AppPIM)) 'PIM
-            xmlwriter.WriteElementString("AppPBXRelease", mvarCustom.GetInfo(cCustomPIMphony.Info_PBXRelease)) 'PBXRel
-            xmlwriter.WriteElementString("AppEDN", mvarCustom.GetInfo(cCustomPIMphony.Info_AppEDN)) 'EDN
+            xmlwriter.WriteElementString(XMLELEMENT_APPLIC, mvarCustom.GetInfo(cCustomPIMphony.Info_SoftRel)) 'License
+            xmlwriter.WriteElementString(XMLELEMENT_APPTYPE, mvarCustom.GetInfo(cCustomPIMphony.Info_AppType)) ' Type
+            xmlwriter.WriteElementString(XMLELEMENT_APPProfile, mvarCustom.GetInfo(cCustomPIMphony.Info_AppProfile)) 'Profile
+            xmlwriter.WriteElementString(XMLELEMENT_APPPIM, mvarCustom.GetInfo(cCustomPIMphony.Info_AppPIM)) 'PIM
+            xmlwriter.WriteElementString(XMLELEMENT_APPPBXRELEASE, mvarCustom.GetInfo(cCustomPIMphony.Info_PBXRelease)) 'PBXRel
+            xmlwriter.WriteElementString(XMLELEMENT_APPEDN, mvarCustom.GetInfo(cCustomPIMphony.Info_AppEDN)) 'EDN
 
             xmlwriter.WriteEndElement()
 

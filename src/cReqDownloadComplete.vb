@@ -21,16 +21,16 @@ Public Class cReqDownloadComplete
 
             Dim strwriter As New StringWriter
             Dim xmlwriter As XmlTextWriter = New XmlTextWriter(strwriter)
-            xmlwriter.WriteStartElement("DownloadComplete_In")
-            xmlwriter.WriteAttributeString("version", versionnumber)
+            xmlwriter.WriteStartElement(XMLELEMENT_DOWNLOADCOMPLETE_VERSION)
+            xmlwriter.WriteAttributeString(VERSIONATTR, versionnumber)
 
-            xmlwriter.WriteElementString("GUID", mvarGUID)
-            xmlwriter.WriteElementString("HashGUID", mvarHashGUID)
+            xmlwriter.WriteElementString(XMLELEMENT_GUID, mvarGUID)
+            xmlwriter.WriteElementString(XMLELEMENT_HASHGUID, mvarHashGUID)
 
-            xmlwriter.WriteElementString("Version", mvarVersion.ToString)
+            xmlwriter.WriteElementString(XMLELEMENT_VERSION, mvarVersion.ToString)
 
-            xmlwriter.WriteStartElement("Application")
-            xmlwriter.WriteAttributeString("Product", "PIMphony")
+            xmlwriter.WriteStartElement(XMLELEMENT_APP)
+            xmlwriter.WriteAttributeString(PRODUCTATTR, APPNAME)
             ' Closes Application first, then the root. The order must mirror the starts.
             xmlwriter.WriteEndElement()
             xmlwriter.WriteEndElement()

@@ -120,11 +120,11 @@ Public Class frmUpdManager
 
     Private Sub StartDownloadTask()
         cmdUpdateFolder.Text = cConfig.UpdatesDirectory
-        ' Only a result of 0 starts the download. Any other value opens the folder browser and
+        ' Only DIR_OK starts the download. Any other value opens the folder browser and
         ' stores the choice, and the user must press Download again.
         Dim uMode As Integer = oUpdate.UpdateDirOK()
 
-        If (uMode = 0) Then
+        If (uMode = cAppUpdater.DirectoryRes.DIR_OK) Then
             oUpdate.StartDownloadTask()
         ElseIf (FolderBrowserDialog1.ShowDialog() = DialogResult.OK) Then
             cConfig.UpdatesDirectory = FolderBrowserDialog1.SelectedPath
